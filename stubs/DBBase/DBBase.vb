@@ -1,8 +1,6 @@
 ' Stand-in for the maker's data-access library DBBase, which is not to be had: only the members
 ' MailSendOne uses, over SQLite. sysParams(0) is the connection string, sysParams(1) the user.
 ' FileServer and AliSmsSend stand in for the file server and the cloud SMS gateway.
-Imports System.Text.RegularExpressions
-Imports Microsoft.Data.Sqlite
 
 Public Module AppDB
     ''' <summary>Runs SQL Server's SQL on SQLite; only "select top N ..." is rewritten, to "... limit N".</summary>

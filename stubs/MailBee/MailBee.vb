@@ -1,8 +1,6 @@
 ' Stand-in for the commercial MailBee SMTP library, which no registry serves: only the members
 ' MailSendOne uses, handing the SMTP work on to MailKit and the MX lookups on to DnsClient.
 ' It has no licensing of its own; LicenseKey, TcpBufSize, Log and MaxThreadCount are plain values.
-Imports System.Net
-Imports MimeKit
 
 Public Class [Global]
     Public Shared LicenseKey As String = ""
