@@ -150,47 +150,51 @@ Namespace SmtpMail
 
         Public Sub Send()
             client.Refused.Clear()
-            Dim mime As New MimeMessage()
-            mime.From.AddRange(From.Items)
-            mime.To.AddRange([To].Items)
-            mime.Cc.AddRange(Cc.Items)
-            mime.Bcc.AddRange(Bcc.Items)
-            mime.Subject = Subject
-            Dim body As New BodyBuilder With {.TextBody = If(Message.BodyPlainText = "", Nothing, Message.BodyPlainText),
-                                              .HtmlBody = If(Message.BodyHtmlText = "", Nothing, Message.BodyHtmlText)}
-            For Each sAtt As String In Message.Attachments
-                body.Attachments.Add(sAtt)
-            Next
-            mime.Body = body.ToMessageBody()
-            Using ms As New System.IO.MemoryStream
-                mime.WriteTo(ms)
-                Message.Size = ms.Length
-            End Using
-            Dim recipients As List(Of MailboxAddress) = mime.To.Mailboxes.Concat(mime.Cc.Mailboxes).Concat(mime.Bcc.Mailboxes).ToList()
+            Try
+                Dim mime As New MimeMessage()
+                mime.From.AddRange(From.Items)
+                mime.To.AddRange([To].Items)
+                mime.Cc.AddRange(Cc.Items)
+                mime.Bcc.AddRange(Bcc.Items)
+                mime.Subject = Subject
+                Dim body As New BodyBuilder With {.TextBody = If(Message.BodyPlainText = "", Nothing, Message.BodyPlainText),
+                                                  .HtmlBody = If(Message.BodyHtmlText = "", Nothing, Message.BodyHtmlText)}
+                For Each sAtt As String In Message.Attachments
+                    body.Attachments.Add(sAtt)
+                Next
+                mime.Body = body.ToMessageBody()
+                Using ms As New System.IO.MemoryStream
+                    mime.WriteTo(ms)
+                    Message.Size = ms.Length
+                End Using
+                Dim recipients As List(Of MailboxAddress) = mime.To.Mailboxes.Concat(mime.Cc.Mailboxes).Concat(mime.Bcc.Mailboxes).ToList()
 
-            If SmtpServers.Count > 0 Then
-                Dim server As SmtpServer = SmtpServers(0)
-                Dim iColon As Integer = server.Name.LastIndexOf(":")
-                Dim sHost As String = If(iColon > -1, server.Name.Substring(0, iColon), server.Name)
-                Dim iPort As Integer = If(iColon > -1, CInt(server.Name.Substring(iColon + 1)), 25)
-                Deliver(mime, sHost, iPort, recipients, server)
-            Else
-                ' Direct delivery: one message per domain, to the domain's lowest-preference MX.
-                Dim dns As New DnsClient.LookupClient(New DnsClient.LookupClientOptions(DnsServers.ToArray()) With {.UseCache = False})
-                Dim hosts As New Dictionary(Of String, String)
-                For Each sDomain As String In recipients.Select(Function(m) m.Domain.ToLowerInvariant()).Distinct()
-                    Dim mx As DnsClient.Protocol.MxRecord = dns.Query(sDomain, DnsClient.QueryType.MX).Answers.MxRecords().OrderBy(Function(r) r.Preference).FirstOrDefault()
-                    If mx Is Nothing Then
-                        client.Refused.AddRange(recipients.Where(Function(m) m.Domain.ToLowerInvariant() = sDomain).Select(Function(m) m.Address))
-                    Else
-                        hosts(sDomain) = dns.Query(mx.Exchange.Value, DnsClient.QueryType.A).Answers.ARecords().First().Address.ToString()
-                    End If
-                Next
-                RaiseEvent MessageMXLookupDone(Me, New SmtpMessageMXLookupDoneEventArgs With {.SuccessfulDomains = hosts.Keys.ToList(), .MailMessage = Message})
-                For Each domain As KeyValuePair(Of String, String) In hosts
-                    Deliver(mime, domain.Value, 25, recipients.Where(Function(m) m.Domain.ToLowerInvariant() = domain.Key).ToList(), Nothing)
-                Next
-            End If
+                If SmtpServers.Count > 0 Then
+                    Dim server As SmtpServer = SmtpServers(0)
+                    Dim iColon As Integer = server.Name.LastIndexOf(":")
+                    Dim sHost As String = If(iColon > -1, server.Name.Substring(0, iColon), server.Name)
+                    Dim iPort As Integer = If(iColon > -1, CInt(server.Name.Substring(iColon + 1)), 25)
+                    Deliver(mime, sHost, iPort, recipients, server)
+                Else
+                    ' Direct delivery: one message per domain, to the domain's lowest-preference MX.
+                    Dim dns As New DnsClient.LookupClient(New DnsClient.LookupClientOptions(DnsServers.ToArray()) With {.UseCache = False})
+                    Dim hosts As New Dictionary(Of String, String)
+                    For Each sDomain As String In recipients.Select(Function(m) m.Domain.ToLowerInvariant()).Distinct()
+                        Dim mx As DnsClient.Protocol.MxRecord = dns.Query(sDomain, DnsClient.QueryType.MX).Answers.MxRecords().OrderBy(Function(r) r.Preference).FirstOrDefault()
+                        If mx Is Nothing Then
+                            client.Refused.AddRange(recipients.Where(Function(m) m.Domain.ToLowerInvariant() = sDomain).Select(Function(m) m.Address))
+                        Else
+                            hosts(sDomain) = dns.Query(mx.Exchange.Value, DnsClient.QueryType.A).Answers.ARecords().First().Address.ToString()
+                        End If
+                    Next
+                    RaiseEvent MessageMXLookupDone(Me, New SmtpMessageMXLookupDoneEventArgs With {.SuccessfulDomains = hosts.Keys.ToList(), .MailMessage = Message})
+                    For Each domain As KeyValuePair(Of String, String) In hosts
+                        Deliver(mime, domain.Value, 25, recipients.Where(Function(m) m.Domain.ToLowerInvariant() = domain.Key).ToList(), Nothing)
+                    Next
+                End If
+            Catch ex As Exception When Not TypeOf ex Is MailBeeException
+                Throw New MailBeeException(ex.Message, ex)
+            End Try
         End Sub
 
         Private Sub Deliver(ByVal mime As MimeMessage, ByVal sHost As String, ByVal iPort As Integer, ByVal recipients As List(Of MailboxAddress), ByVal server As SmtpServer)
@@ -199,16 +203,12 @@ Namespace SmtpMail
             Catch ex As Exception
                 Throw New MailBeeConnectionException(ex.Message, ex)
             End Try
-            Try
-                If server IsNot Nothing AndAlso server.Method <> AuthenticationMethods.None AndAlso client.Capabilities.HasFlag(MailKit.Net.Smtp.SmtpCapabilities.Authentication) Then
-                    client.Authenticate(server.User, server.Password)
-                End If
-                bytesReported = 0
-                client.Send(FormatOptions.Default, mime, mime.From.Mailboxes.First(), recipients, Nothing, Me)
-                client.Disconnect(True)
-            Catch ex As Exception
-                Throw New MailBeeException(ex.Message, ex)
-            End Try
+            If server IsNot Nothing AndAlso server.Method <> AuthenticationMethods.None AndAlso client.Capabilities.HasFlag(MailKit.Net.Smtp.SmtpCapabilities.Authentication) Then
+                client.Authenticate(server.User, server.Password)
+            End If
+            bytesReported = 0
+            client.Send(FormatOptions.Default, mime, mime.From.Mailboxes.First(), recipients, Nothing, Me)
+            client.Disconnect(True)
         End Sub
 
         Private Sub Report(ByVal bytesTransferred As Long, ByVal totalSize As Long) Implements MailKit.ITransferProgress.Report
