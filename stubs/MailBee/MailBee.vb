@@ -178,18 +178,18 @@ Namespace SmtpMail
                 Else
                     ' Direct delivery: one message per domain, to the domain's lowest-preference MX.
                     Dim dns As New DnsClient.LookupClient(New DnsClient.LookupClientOptions(DnsServers.ToArray()) With {.UseCache = False})
-                    Dim hosts As New Dictionary(Of String, String)
-                    For Each sDomain As String In recipients.Select(Function(m) m.Domain.ToLowerInvariant()).Distinct()
-                        Dim mx As DnsClient.Protocol.MxRecord = dns.Query(sDomain, DnsClient.QueryType.MX).Answers.MxRecords().OrderBy(Function(r) r.Preference).FirstOrDefault()
+                    Dim hosts As New Dictionary(Of IGrouping(Of String, MailboxAddress), String)
+                    For Each domain As IGrouping(Of String, MailboxAddress) In recipients.GroupBy(Function(m) m.Domain.ToLowerInvariant())
+                        Dim mx As DnsClient.Protocol.MxRecord = dns.Query(domain.Key, DnsClient.QueryType.MX).Answers.MxRecords().OrderBy(Function(r) r.Preference).FirstOrDefault()
                         If mx Is Nothing Then
-                            client.Refused.AddRange(recipients.Where(Function(m) m.Domain.ToLowerInvariant() = sDomain).Select(Function(m) m.Address))
+                            client.Refused.AddRange(domain.Select(Function(m) m.Address))
                         Else
-                            hosts(sDomain) = dns.Query(mx.Exchange.Value, DnsClient.QueryType.A).Answers.ARecords().First().Address.ToString()
+                            hosts(domain) = dns.Query(mx.Exchange.Value, DnsClient.QueryType.A).Answers.ARecords().First().Address.ToString()
                         End If
                     Next
-                    RaiseEvent MessageMXLookupDone(Me, New SmtpMessageMXLookupDoneEventArgs With {.SuccessfulDomains = hosts.Keys.ToList(), .MailMessage = Message})
-                    For Each domain As KeyValuePair(Of String, String) In hosts
-                        Deliver(mime, domain.Value, 25, recipients.Where(Function(m) m.Domain.ToLowerInvariant() = domain.Key).ToList(), Nothing)
+                    RaiseEvent MessageMXLookupDone(Me, New SmtpMessageMXLookupDoneEventArgs With {.SuccessfulDomains = hosts.Keys.Select(Function(d) d.Key).ToList(), .MailMessage = Message})
+                    For Each found As KeyValuePair(Of IGrouping(Of String, MailboxAddress), String) In hosts
+                        Deliver(mime, found.Value, 25, found.Key.ToList(), Nothing)
                     Next
                 End If
             Catch ex As Exception When Not TypeOf ex Is MailBeeException
