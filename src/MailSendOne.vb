@@ -69,6 +69,7 @@ Public Class MailSendOne
 
                     Dim sCount As Integer = 0
                     Dim booBCC_First As Boolean = False
+                    Dim booFailed As Boolean = False
 
                     ' Addresses are separated by ";". Blank entries are skipped without advancing
                     ' sCount.
@@ -93,10 +94,10 @@ Public Class MailSendOne
                             mailer.Message.BodyHtmlText = String.Empty
                         End If
 
+                        ' The mailer is reused for every address and every call, so clearing
+                        ' prevents files from an earlier iteration or call from being sent again.
+                        mailer.Message.Attachments.Clear()
                         If sAtts <> "" Then
-                            ' The mailer is reused for every address and every call, so clearing
-                            ' prevents files from an earlier iteration from being attached twice.
-                            mailer.Message.Attachments.Clear()
                             For Each sAtt As String In sAtts.Split(";")
                                 If sAtt = "" Then Continue For
                                 mailer.Message.Attachments.Add(sAtt)
@@ -150,6 +151,7 @@ Public Class MailSendOne
                                         sNewRow("SC_CONTENT") = sContent
                                     Else
                                         isSend = False
+                                        booFailed = True
                                         sNewRow("SC_FLAG") = -1
                                         rtnStr = "短信发送失败：" & sRes
                                         sNewRow("SC_CONTENT") = rtnStr
@@ -196,11 +198,10 @@ Public Class MailSendOne
                                     & "However, it could not have been delivered to the following recipients:" _
                                     & vbCrLf & mailer.GetRefusedRecipients.ToString()
                                 flag = -1
-                                ' Leaving here skips the log row for this address and every
-                                ' remaining address.
-                                Exit For
+                                booFailed = True
                             Else
-                                rtnStr = "ok"
+                                ' A failure of an earlier address is kept.
+                                If Not booFailed Then rtnStr = "ok"
                                 flag = 1
                             End If
 
@@ -265,8 +266,7 @@ Public Class MailSendOne
             ' notice, is kept.
             rtnStr = rtnStr & ex.Message
         End Try
-        ' rtnStr holds the outcome of the last address processed. An earlier SMS failure can be
-        ' overwritten by "ok".
+        ' rtnStr holds the last failure, or else the outcome of the last address processed.
         Return rtnStr
     End Function
 

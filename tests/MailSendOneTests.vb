@@ -62,12 +62,18 @@ Public Class MailSendOneTests
 
     <Fact>
     Public Sub PlainTextCarriesEveryAttachment()
-        Assert.Equal("ok", Send("a@x.test", "A", "a.txt;b.txt;", configure:=Sub(m) m.mSmtpHtml = False))
+        Dim mail As MailSendOne = Nothing
+        Assert.Equal("ok", Send("a@x.test", "A", "a.txt;b.txt;", configure:=Sub(m)
+                                                                           m.mSmtpHtml = False
+                                                                           mail = m
+                                                                       End Sub))
         Dim message = Received.Single()
         Assert.Equal("Hello text", message.TextBody.Trim())
         Assert.Null(message.HtmlBody)
         Assert.Equal({"a.txt", "b.txt"}, message.Attachments.Select(Function(a) a.ContentDisposition.FileName))
         Assert.Equal(3L, Rows("select MS_ATT from TNB_MAIL_S")(0)(0))
+        Assert.Equal("ok", mail.sendMail(sysParams, "", "b@y.test", "B", "", "", "Hi", "Again", "", "", "", False, False, False))
+        Assert.Empty(Received(1).Attachments)
     End Sub
 
     <Fact>
@@ -103,15 +109,16 @@ Public Class MailSendOneTests
     <Fact>
     Public Sub RefusedSmsStopsThatMail()
         Rows("insert into TNB_USER values ('a@x.test', '138-bad')")
-        Assert.StartsWith("短信发送失败", Send("a@x.test", "A", booSms:=True))
-        Assert.Empty(Received)
-        Assert.Equal(0L, Rows("select (select count(*) from TNB_MAIL_S) + (select count(*) from TNB_SAFE_CODE)")(0)(0))
+        Assert.StartsWith("短信发送失败", Send("a@x.test;b@y.test", "A,B", booSms:=True))
+        Assert.Equal("b@y.test", Received.Single().To.ToString())
+        Assert.Equal(1L, Rows("select (select count(*) from TNB_MAIL_S) + (select count(*) from TNB_SAFE_CODE)")(0)(0))
     End Sub
 
     <Fact>
     Public Sub ErrorsComeBackAsText()
         Assert.Contains("could not have been delivered to the following recipients:" & vbCrLf & "nobody@refused.test", Send("a@x.test;nobody@refused.test;b@y.test", "A,B,C"))
-        Assert.Equal(1L, Rows("select count(*) from TNB_MAIL_S")(0)(0))
+        Dim logged = Rows("select MS_TO, MS_FLAG from TNB_MAIL_S order by MS_TO")
+        Assert.Equal({"a@x.test|1", "b@y.test|1", "nobody@refused.test|-1"}, logged.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
         Assert.Contains("Typical reason is blocked SMTP port", Send("a@x.test", "A", configure:=Sub(m) m.mSmtpServer = "127.0.0.1:1"))
         Assert.EndsWith("outside the bounds of the array.", Send("a@x.test", "A", configure:=Sub(m) m.mSmtpSecureAuth = 5))
         Assert.Equal("okIndex was outside the bounds of the array.", Send("a@x.test;b@y.test", "A"))
