@@ -111,11 +111,11 @@ Public Class MailSendOne
                             Dim sSmsSql As String = "select top 1 USER_MOBIL,USER_EMAIL from TNB_USER where USER_EMAIL in ('" & sStrEmail.Replace("'", "''") & "') and USER_MOBIL<>''"
                             Dim smsDs As DataSet = AppDB.getDataSet(sysParams, sSmsSql, Nothing)
                             If smsDs.Tables(0).Rows.Count > 0 Then
-                                Dim sds As DataSet = AppDB.GetStruct(sysParams, "TNB_SAFE_CODE", "", Nothing)
+                                Dim codeDs As DataSet = AppDB.GetStruct(sysParams, "TNB_SAFE_CODE", "", Nothing)
                                 For Each sRow As DataRow In smsDs.Tables(0).Rows
                                     Dim sMobilNo As String = sRow("USER_MOBIL").ToString
                                     If sMobilNo = "" Then Continue For
-                                    Dim sNewRow As DataRow = sds.Tables(0).NewRow
+                                    Dim sNewRow As DataRow = codeDs.Tables(0).NewRow
                                     Dim randBytes(3) As Byte
                                     Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider
                                         rng.GetBytes(randBytes)
@@ -169,13 +169,13 @@ Public Class MailSendOne
                                     Else
                                         sNewRow("SC_MERGE") = 0
                                     End If
-                                    sds.Tables(0).Rows.Add(sNewRow)
+                                    codeDs.Tables(0).Rows.Add(sNewRow)
                                 Next
 
                                 ' The codes for this recipient are stored only if every SMS
                                 ' succeeded. Otherwise isSend stays False, and both the mail and
                                 ' its log row are skipped.
-                                If isSend Then AppDB.AddNew(sysParams, sds, Nothing)
+                                If isSend Then AppDB.AddNew(sysParams, codeDs, Nothing)
                             End If
                         End If
 
@@ -205,8 +205,8 @@ Public Class MailSendOne
                                 flag = 1
                             End If
 
-                            Dim str As DataSet = AppDB.GetStruct(sysParams, "TNB_MAIL_S", "", Nothing)
-                            Dim addRow As DataRow = str.Tables(0).NewRow
+                            Dim mailDs As DataSet = AppDB.GetStruct(sysParams, "TNB_MAIL_S", "", Nothing)
+                            Dim addRow As DataRow = mailDs.Tables(0).NewRow
                             addRow("MS_ID") = basFunction.GetNewGUID
                             addRow("MS_SENDER") = mSmtpFrom
                             addRow("MS_TO") = sStrEmail
@@ -227,8 +227,8 @@ Public Class MailSendOne
                             addRow("MS_UNION_ID") = ""
                             addRow("MS_DOC_ID") = sDocID
                             addRow("MS_FLAG") = flag
-                            str.Tables(0).Rows.Add(addRow)
-                            AppDB.AddNew(sysParams, str, Nothing)
+                            mailDs.Tables(0).Rows.Add(addRow)
+                            AppDB.AddNew(sysParams, mailDs, Nothing)
                         End If
                         sCount += 1
                     Next
