@@ -235,8 +235,7 @@ Public Class MailSendOne
 
 
                 Catch ex As MailBeeException
-                    If aborted Then
-                    Else
+                    If Not aborted Then
                         ' Ensure connection is closed.
                         If mailer.IsConnected Then
                             Try
@@ -251,11 +250,6 @@ Public Class MailSendOne
                         rtnStr = rtnStr & _
                             "Typical reason is blocked SMTP port. The port may be blocked by" & vbCrLf _
                             & "firewall, antispam or antivirus software installed on your system or your ISP's network."
-
-                    End If
-                Finally
-                    If aborted Then
-                    Else
 
                     End If
                 End Try
@@ -308,13 +302,9 @@ Public Class MailSendOne
     Private Sub OnMessageDataChunkSent(ByVal sender As Object, ByVal e As MailBee.SmtpMail.SmtpMessageDataChunkSentEventArgs)
         Dim progress As Int64
         If msgsToSend = 1 Then
-            If e.BytesJustSent = e.TotalBytesSent Then
-            End If
             progress = CType((e.TotalBytesSent * 100L) _
                 / CType(e.DataTotalLength, Double), Long)
         Else
-            If totalBytesSent = 0 Then
-            End If
             Me.totalBytesSent += e.BytesJustSent
             progress = CType((totalBytesSent * 100L) _
                 / CType(totalBytesToSend, Double), Long)
