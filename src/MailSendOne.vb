@@ -302,12 +302,10 @@ Public Class MailSendOne
     Private Sub OnMessageDataChunkSent(ByVal sender As Object, ByVal e As MailBee.SmtpMail.SmtpMessageDataChunkSentEventArgs)
         Dim progress As Int64
         If msgsToSend = 1 Then
-            progress = CType((e.TotalBytesSent * 100L) _
-                / CType(e.DataTotalLength, Double), Long)
+            progress = CType(e.TotalBytesSent * 100L / e.DataTotalLength, Long)
         Else
             Me.totalBytesSent += e.BytesJustSent
-            progress = CType((totalBytesSent * 100L) _
-                / CType(totalBytesToSend, Double), Long)
+            progress = CType(totalBytesSent * 100L / totalBytesToSend, Long)
         End If
         If progress > 100 Then
             progress = 100
